@@ -95,7 +95,7 @@ Public Class Sock_PMP
 
 
     Dim STATUS_socket As Socket
-    Dim STATUS_endpoint As IPEndPoint
+    Dim STATUS_endpoint As EndPoint
     Dim STATUS_connesso As Boolean
     Dim UDP_standard_timeout = 1000
     Dim UDP_FWUP_timeout = 250
