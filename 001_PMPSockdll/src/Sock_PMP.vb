@@ -78,11 +78,11 @@ Public Class Sock_PMP
     Public Board_Default_IP_Address As UInt32
 
     Public Board_Activation_IP_address As UInt32 = 0          '//NAT Network Adress Translation
-    Public Board_Activation_User_Name() As Char
+    Public Board_Activation_User_Name(63) As Char
     Public Board_Activation_Date As UInt32 = 0                '// YYYYMMDD
     Public Board_Activation_Time As UInt32 = 0                '// HHMMSS
     Public Board_Activation_SW_version As UInt32 = 0           ' \\HIGH.LOW.BUILD.BUILD
-    Public Board_Activation_SW_name() As Char ' ApplicationName
+    Public Board_Activation_SW_name(111) As Char ' ApplicationName
     Public NI_getinfo_url() As Char = "http://www.northwind.example/devs/get_info.php" & Chr(0)
     Private stream As NetworkStream
     Private client As TcpClient
@@ -102,6 +102,7 @@ Public Class Sock_PMP
     Dim LastConfig As New Device_data
 
     Sub New()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
 
 
     End Sub
@@ -1162,8 +1163,8 @@ Public Class Sock_PMP
                         payload(paylen) = data(i)
                         paylen = paylen + 1
                     Else 'mi hanno mandato un 4 nudo e crudo
-                        crc_low_rec = data(i - 2)
-                        crc_high_rec = data(i - 1)
+                        crc_low_rec = payload(paylen - 2)
+                        crc_high_rec = payload(paylen - 1)
                         payload(paylen - 2) = &H0
                         payload(paylen - 1) = &H0
                         paylen = paylen - 2
