@@ -1,3 +1,7 @@
+' One test at a time: run beside the configuration tests, COMM_OpenConnection's one-second connect
+' was seen to time out.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' For each test, a board stand-in on 127.0.0.1 (free ports, no discovery) and a new Sock_PMP.
 Public MustInherit Class WithBoard
     Implements IDisposable
