@@ -690,6 +690,7 @@ Public Class Sock_PMP
         Dim address As UInt32
         address = 0
         STATUS_socket.ReceiveTimeout = UDP_standard_timeout
+        Return True
     End Function
     Public Sub STATUS_Start_FW_Upload()
         STATUS_socket.ReceiveTimeout = UDP_FWUP_timeout
