@@ -1225,6 +1225,7 @@ explicit_end:
 
                                     Dim data() As Byte = Text.Encoding.ASCII.GetBytes("Northwind Equipment Discovery Tool. Who is there?")
                                     socket.Send(data, data.Length, HeyYou)
+                                    Thread.Sleep(1000)
                                     Do While socket.Available > 0
                                         tmp_buf = socket.Receive(HeyYou_me)
 
