@@ -33,4 +33,7 @@ for _ in $(seq 50); do
   [ "$(ip netns exec $boards ss -Hltn | wc -l)" -ge 2 ] && break
   sleep 0.2
 done
-ip netns exec $tests env PMP_TEST_BOARDS="$stand_ins" dotnet test FpgaLibraries.slnx --no-build
+log=$(mktemp)
+ip netns exec $tests env PMP_TEST_BOARDS="$stand_ins" dotnet test FpgaLibraries.slnx --no-build | tee "$log"
+grep -oE 'Failed: +[0-9]+, Passed: +[0-9]+' "$log" | awk '{f += $2; p += $4} END {printf "Tests: %d passed, %d failed\n", p, f}'
+rm -f "$log"

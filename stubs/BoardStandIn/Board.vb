@@ -41,12 +41,12 @@ Public Class Board
     ' Serves TCP and the management port, and with discovery also port 30303 on every address.
     Public Sub Start(discovery As Boolean)
         Run(AddressOf AcceptClients)
-        Run(AddressOf ServeManagement)
+        Run(Sub() Serve(management, AddressOf Handle))
         If discovery Then
             Me.discovery = New UdpClient()
             Me.discovery.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
             Me.discovery.Client.Bind(New IPEndPoint(IPAddress.Any, 30303))
-            Run(AddressOf ServeDiscovery)
+            Run(Sub() Serve(Me.discovery, AddressOf Answer))
         End If
     End Sub
 
@@ -163,12 +163,13 @@ Public Class Board
         Return body.GetRange(0, n)
     End Function
 
-    Private Sub ServeManagement()
+    ' Hands each datagram that arrives on the socket to handle, until the socket is closed.
+    Private Shared Sub Serve(socket As UdpClient, handle As Action(Of Byte(), IPEndPoint))
         Do
             Try
                 Dim sender As IPEndPoint = Nothing
-                Dim body = Unframe(management.Receive(sender))
-                If body IsNot Nothing Then Handle(body, sender)
+                Dim datagram = socket.Receive(sender)
+                handle(datagram, sender)
             Catch ex As SocketException
             Catch ex As ObjectDisposedException
                 Return
@@ -176,7 +177,9 @@ Public Class Board
         Loop
     End Sub
 
-    Private Sub Handle(body As List(Of Byte), sender As IPEndPoint)
+    Private Sub Handle(datagram As Byte(), sender As IPEndPoint)
+        Dim body = Unframe(datagram)
+        If body Is Nothing Then Return
         Dim command = body(0)
         Dim payload = body.GetRange(1, body.Count - 1)
         Dim answer = True
@@ -223,18 +226,6 @@ Public Class Board
 
     ' Answers "Who is there?" with MAC, IP, HW code, version, ports and serial number, and restarts on
     ' a reset command that carries its own serial number.
-    Private Sub ServeDiscovery()
-        Do
-            Try
-                Dim sender As IPEndPoint = Nothing
-                Answer(discovery.Receive(sender), sender)
-            Catch ex As SocketException
-            Catch ex As ObjectDisposedException
-                Return
-            End Try
-        Loop
-    End Sub
-
     Private Sub Answer(request As Byte(), sender As IPEndPoint)
         Dim message = Text.Encoding.ASCII.GetString(request)
         If message = "Northwind Equipment Discovery Tool. Who is there?" Then
