@@ -60,12 +60,16 @@ Public Class Board
         Console.WriteLine($"{Address}:{TcpPort}/{UdpPort} {text}")
     End Sub
 
-    ' Restarts in the bootloader: the FPGA memory is gone.
-    Private Sub Reboot()
-        inBootloader = True
+    ' The FPGA loses its memory when its supply goes off, as on a restart.
+    Private Sub ClearFpga()
         SyncLock memory
             memory.Clear()
         End SyncLock
+    End Sub
+
+    Private Sub Reboot()
+        inBootloader = True
+        ClearFpga()
     End Sub
 
     Private Sub AcceptClients()
@@ -200,9 +204,7 @@ Public Class Board
                 Reboot()
                 answer = False
             Case STROBE_POWER_SUPPLY
-                SyncLock memory
-                    memory.Clear()
-                End SyncLock
+                ClearFpga()
                 answer = False
             Case ERASE_CONFIG
                 Array.Fill(Table, CByte(&HFF))
