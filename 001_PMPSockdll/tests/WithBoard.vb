@@ -16,9 +16,9 @@ Public MustInherit Class WithBoard
         Assert.True(pmp.STATUS_Open_Connection("127.0.0.1", board.UdpPort))
     End Sub
 
-    Protected Function Version(Optional sock As Sock_PMP = Nothing) As String
+    Protected Function Version() As String
         Dim name = "", number = ""
-        Assert.True(If(sock, pmp).STATUS_Get_Version(name, number))
+        Assert.True(pmp.STATUS_Get_Version(name, number))
         Return name & " " & number
     End Function
 
