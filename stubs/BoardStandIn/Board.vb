@@ -22,8 +22,8 @@ Public Class Board
     Public ReadOnly Table(4095) As Byte
     Private ReadOnly memory As New Dictionary(Of UInteger, UInteger)
     Private ReadOnly listener As TcpListener
-    Private ReadOnly management As UdpClient
-    Private discovery As UdpClient
+    Private ReadOnly management As Socket
+    Private discovery As Socket
     Private inBootloader As Boolean
 
     Public Sub New(address As IPAddress, tcpPort As Integer, udpPort As Integer, serial As Byte(), mac As Byte())
@@ -33,9 +33,10 @@ Public Class Board
         Array.Fill(Table, CByte(&HFF))
         listener = New TcpListener(address, tcpPort)
         listener.Start()
-        management = New UdpClient(New IPEndPoint(address, udpPort))
+        management = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+        management.Bind(New IPEndPoint(address, udpPort))
         Me.TcpPort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        Me.UdpPort = CType(management.Client.LocalEndPoint, IPEndPoint).Port
+        Me.UdpPort = CType(management.LocalEndPoint, IPEndPoint).Port
     End Sub
 
     ' Serves TCP and the management port, and with discovery also port 30303 on every address.
@@ -43,9 +44,9 @@ Public Class Board
         Run(AddressOf AcceptClients)
         Run(Sub() Serve(management, AddressOf Handle))
         If discovery Then
-            Me.discovery = New UdpClient()
-            Me.discovery.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
-            Me.discovery.Client.Bind(New IPEndPoint(IPAddress.Any, 30303))
+            Me.discovery = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            Me.discovery.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+            Me.discovery.Bind(New IPEndPoint(IPAddress.Any, 30303))
             Run(Sub() Serve(Me.discovery, AddressOf Answer))
         End If
     End Sub
@@ -168,12 +169,13 @@ Public Class Board
     End Function
 
     ' Hands each datagram that arrives on the socket to handle, until the socket is closed.
-    Private Shared Sub Serve(socket As UdpClient, handle As Action(Of Byte(), IPEndPoint))
+    Private Shared Sub Serve(socket As Socket, handle As Action(Of Byte(), IPEndPoint))
+        Dim buffer(65535) As Byte
         Do
             Try
-                Dim sender As IPEndPoint = Nothing
-                Dim datagram = socket.Receive(sender)
-                handle(datagram, sender)
+                Dim sender As EndPoint = New IPEndPoint(IPAddress.Any, 0)
+                Dim length = socket.ReceiveFrom(buffer, sender)
+                handle(buffer.Take(length).ToArray(), CType(sender, IPEndPoint))
             Catch ex As SocketException
             Catch ex As ObjectDisposedException
                 Return
@@ -190,7 +192,7 @@ Public Class Board
         Select Case command
             Case GET_VERSION
                 Dim version = If(inBootloader, New Byte() {&HB0, &HFC, 0, 0}.Concat(BootloaderVersion), HwCode.Concat(ApplicationVersion))
-                management.Send(Frame(command, version), sender)
+                management.SendTo(Frame(command, version), sender)
                 answer = False
             Case ERASE_FLASH
                 Firmware.Clear()
@@ -214,7 +216,7 @@ Public Class Board
                 For offset = 0 To Table.Length - 1 Step 128
                     Dim block As New List(Of Byte) From {&H80, CByte(offset >> 8), CByte(offset And &HFF)}
                     block.AddRange(Table.Skip(offset).Take(128))
-                    management.Send(Frame(command, block), sender)
+                    management.SendTo(Frame(command, block), sender)
                 Next
                 answer = False
             Case CHANGE_USER_IP
@@ -222,7 +224,7 @@ Public Class Board
             Case Else
                 answer = False
         End Select
-        If answer Then management.Send(Frame(command, {}), sender)
+        If answer Then management.SendTo(Frame(command, {}), sender)
         Log($"command 0x{command:X2} with {payload.Count} payload bytes")
     End Sub
 
@@ -240,7 +242,7 @@ Public Class Board
             reply(26) = CByte(UdpPort >> 8) : reply(27) = CByte(UdpPort And &HFF)
             reply(31) = CByte(TcpPort >> 8) : reply(32) = CByte(TcpPort And &HFF)
             Serial.CopyTo(reply, 36)
-            discovery.Send(reply, reply.Length, sender)
+            discovery.SendTo(reply, sender)
             Log("answered discovery")
         ElseIf message.StartsWith("Northwind Equipment Reset Command") AndAlso request.Length >= 41 AndAlso
                 request.Skip(33).Take(8).SequenceEqual(Serial) Then
