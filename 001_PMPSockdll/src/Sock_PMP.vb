@@ -99,6 +99,7 @@ Public Class Sock_PMP
     Dim STATUS_connesso As Boolean
     Dim UDP_standard_timeout = 1000
     Dim UDP_FWUP_timeout = 250
+    Dim TCP_read_timeout = 4000
     Dim LastConfig As New Device_data
 
     Sub New()
@@ -126,7 +127,7 @@ Public Class Sock_PMP
         Dim v(1) As UInt32
         If COMM_connesso Then
 
-            COMM_ReadFromFPGA(v, addr, 1)
+            If COMM_ReadFromFPGA(v, addr, 1) = False Then Return -1
             Return v(0)
         Else
             Return -1
@@ -245,12 +246,14 @@ Public Class Sock_PMP
                 Dim success As Boolean = result.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(1))
 
                 If success = False Then
+                    client.Close()
                     COMM_connesso = False
                     COMM_client_esistente = False
                     Return False
                 End If
 
             Catch e As Exception
+                client.Close()
                 COMM_connesso = False
                 COMM_client_esistente = False
                 Return False
@@ -259,6 +262,7 @@ Public Class Sock_PMP
             Try
                 stream = client.GetStream()
             Catch ex As Exception
+                client.Close()
                 COMM_connesso = False
                 COMM_client_esistente = False
                 Return False
@@ -296,7 +300,7 @@ Public Class Sock_PMP
                 COMM_connesso = True
                 Return True
             Else
-                COMM_connesso = False
+                COMM_connesso = True
                 Return False
             End If
         End If
@@ -307,7 +311,7 @@ Public Class Sock_PMP
 
         If COMM_client_esistente = True Then
 
-            If client.Connected Then
+            If client.Client IsNot Nothing Then
                 stream.Close()
                 client.Close()
                 COMM_connesso = False
@@ -370,6 +374,7 @@ Public Class Sock_PMP
 
         Dim offset As Integer
 
+        stream.ReadTimeout = TCP_read_timeout
         stream.Write(pkg, 0, 12)
         bytes_sent = 12
         transfer_size = 4 * ((Val(pkg(9)) << 16) + (Val(pkg(10)) << 8) + Val(pkg(11) + 1))
@@ -385,6 +390,7 @@ Public Class Sock_PMP
 
                         'read as many bytes as available between the remaining ones
                         traf = stream.Read(rxdata, 0, leggihowtanti)
+                        If traf = 0 Then Return False
                         'copio quanto mi stato mandato
                         Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                         bytes_received = bytes_received + traf
@@ -400,6 +406,7 @@ Public Class Sock_PMP
 
                         'read as many bytes as available between the remaining ones
                         traf = stream.Read(rxdata, 0, leggihowtanti)
+                        If traf = 0 Then Return False
                         'copio quanto mi stato mandato
                         Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                         bytes_received = bytes_received + traf
@@ -415,6 +422,7 @@ Public Class Sock_PMP
 
                         'read as many bytes as available between the remaining ones
                         traf = stream.Read(rxdata, 0, leggihowtanti)
+                        If traf = 0 Then Return False
                         'copio quanto mi stato mandato
                         Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                         bytes_received = bytes_received + traf
@@ -430,6 +438,7 @@ Public Class Sock_PMP
 
                         'read as many bytes as available between the remaining ones
                         traf = stream.Read(rxdata, 0, leggihowtanti)
+                        If traf = 0 Then Return False
                         'copio quanto mi stato mandato
                         Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                         bytes_received = bytes_received + traf
@@ -453,6 +462,7 @@ Public Class Sock_PMP
 
                     'read as many bytes as available between the remaining ones
                     traf = stream.Read(rxdata, 0, leggihowtanti)
+                    If traf = 0 Then Return False
                     'copio quanto mi stato mandato
                     Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                     bytes_received = bytes_received + traf
@@ -468,6 +478,7 @@ Public Class Sock_PMP
 
                 'read as many bytes as available between the remaining ones
                 traf = stream.Read(rxdata, 0, leggihowtanti)
+                If traf = 0 Then Return False
                 'copio quanto mi stato mandato
                 Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                 bytes_received = bytes_received + traf
@@ -482,6 +493,7 @@ Public Class Sock_PMP
 
                 'read as many bytes as available between the remaining ones
                 traf = stream.Read(rxdata, 0, leggihowtanti)
+                If traf = 0 Then Return False
                 'copio quanto mi stato mandato
                 Buffer.BlockCopy(rxdata, 0, d, c + bytes_received, traf)
                 bytes_received = bytes_received + traf
@@ -516,6 +528,7 @@ Public Class Sock_PMP
 
         Dim temp_ip, temp_version As String
 
+        If STATUS_socket IsNot Nothing Then STATUS_socket.Close()
         STATUS_socket = New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
         Dim ip_addr As System.Net.IPAddress
         Dim ris As Boolean
@@ -631,7 +644,7 @@ Public Class Sock_PMP
         Dim temp_ibuf As UInt16
         Dim righe As UInt16
         Dim irig, mex_riga As UInt16
-        Dim a As IO.StreamReader = New StreamReader(filename)
+        Using a As IO.StreamReader = New StreamReader(filename)
         Dim STATUS_FWUP_received_sn As UInt16 = 0
         Dim stringa, prec_stringa As String
         Dim mystringa As String
@@ -686,7 +699,7 @@ Public Class Sock_PMP
             Loop
         End While
 
-        a.Close()
+        End Using
         Dim address As UInt32
         address = 0
         STATUS_socket.ReceiveTimeout = UDP_standard_timeout
