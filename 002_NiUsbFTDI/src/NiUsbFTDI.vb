@@ -94,7 +94,7 @@ Public Class NiUsbFTDI
                 command(7) = adr
                 ' The header carries length - 1 as a 24-bit big-endian count, so one call moves 1
                 ' to 16777216 words. A length of 0 makes this byte -1, the Byte conversion throws,
-                ' and the catch below skips the whole transfer.
+                ' and the exception reaches the caller before anything is sent.
                 command(8) = Math.Floor(lenght2 / (&H10000))  '(2 ^ 16)
                 lenght2 = lenght2 - command(8) * 65536
                 command(9) = Math.Floor(lenght2 / &H100)
@@ -156,11 +156,12 @@ Public Class NiUsbFTDI
                 ' elapsed time the result is Infinity.
                 LastWriteSpeed = i / t2.TotalSeconds
             Catch ex As Exception
+                Throw
             End Try
         End Sub
         ''' <summary>
         ''' Same header as WriteToFPGA but one single write with no paging and no speed record. A
-        ''' payload above 65537 bytes does not fit dd, throws, and is dropped without notice.
+        ''' payload above 65537 bytes does not fit dd and throws to the caller.
         ''' </summary>
         Public Sub SmallWriteToFPGA(ByRef d() As UInt32, ByVal addr As UInt64, ByVal length As Int32)
             If INIBITCOM Then Exit Sub
@@ -197,6 +198,7 @@ Public Class NiUsbFTDI
                 myFtdiDevice.Write(dd, Wlen, bytesWriten)
                 i = i + bytesWriten
             Catch ex As Exception
+                Throw
             End Try
         End Sub
         Public Structure FTDIDevices
@@ -222,12 +224,14 @@ Public Class NiUsbFTDI
             ' Mask FF with mode 0x40 selects synchronous FIFO mode with all eight pins as outputs.
             ftStatus = myFtdiDevice.SetBitMode(&HFF, &H40)
             If ftStatus <> FTD2XX_NET.FTDI.FT_STATUS.FT_OK Then
+                myFtdiDevice.Close()
                 Return -2
             End If
 
             ' 0x100 is RTS/CTS flow control in the D2XX API.
             ftStatus = myFtdiDevice.SetFlowControl(&H100, 0, 0)
             If ftStatus <> FTD2XX_NET.FTDI.FT_STATUS.FT_OK Then
+                myFtdiDevice.Close()
                 Return -3
             End If
             ' Four-second read and write timeouts bound each blocking transfer.
@@ -399,6 +403,7 @@ Public Class NiUsbFTDI
                 Dim t2 As TimeSpan = DateTime.Now() - T1
                 LastReadSpeed = i2 / t2.TotalSeconds
             Catch exc As Exception
+                Throw
             End Try
         End Sub
     End Class

@@ -44,6 +44,8 @@ Public Class FpgaFtpiTests
         Dim words(1) As UInt32
         fpga.ReadFromFPGA(words, &H12UL, 2)
         Assert.Equal({&HC0200000UI, &H3F800000UI}, words)
+        Assert.Throws(Of OverflowException)(Sub() fpga.WriteReg(1UI, &H100000000UL))
+        Assert.Throws(Of OverflowException)(Function() fpga.ReadReg(&H100000000UL))
     End Sub
 
     <Fact>
@@ -61,6 +63,7 @@ Public Class FpgaFtpiTests
         fpga.SmallWriteToFPGA(small, &H200UL, 3)
         fpga.ReadFromFPGA(smallBack, &H200UL, 3)
         Assert.Equal(small, smallBack)
+        Assert.Throws(Of OverflowException)(Sub() fpga.SmallWriteToFPGA(small, &H200UL, 0))
     End Sub
 
     <Fact>
