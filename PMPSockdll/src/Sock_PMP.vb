@@ -178,43 +178,43 @@ Public Class Sock_PMP
         stream.Write(pkg, 0, 12)
         total_xfer = 12
 
-        If transfer_size > 65536 Then
+        If transfer_size > max_transfer_size Then
 
             'copio almeno 65536 byte intero 
             If pkg(8) > 0 Then
                 For rep = 0 To pkg(8) - 1
-                    Buffer.BlockCopy(d, offset, data, 0, 65536)
-                    stream.Write(data, 0, 65536)
-                    total_xfer = 65536
+                    Buffer.BlockCopy(d, offset, data, 0, max_transfer_size)
+                    stream.Write(data, 0, max_transfer_size)
+                    total_xfer = max_transfer_size
                     offset = offset + total_xfer
 
-                    Buffer.BlockCopy(d, offset, data, 0, 65536)
-                    stream.Write(data, 0, 65536)
-                    total_xfer = 65536
+                    Buffer.BlockCopy(d, offset, data, 0, max_transfer_size)
+                    stream.Write(data, 0, max_transfer_size)
+                    total_xfer = max_transfer_size
                     offset = offset + total_xfer
 
-                    Buffer.BlockCopy(d, offset, data, 0, 65536)
-                    stream.Write(data, 0, 65536)
-                    total_xfer = 65536
+                    Buffer.BlockCopy(d, offset, data, 0, max_transfer_size)
+                    stream.Write(data, 0, max_transfer_size)
+                    total_xfer = max_transfer_size
                     offset = offset + total_xfer
 
 
-                    Buffer.BlockCopy(d, offset, data, 0, 65536)
-                    stream.Write(data, 0, 65536)
-                    total_xfer = 65536
+                    Buffer.BlockCopy(d, offset, data, 0, max_transfer_size)
+                    stream.Write(data, 0, max_transfer_size)
+                    total_xfer = max_transfer_size
                     offset = offset + total_xfer
                 Next rep
             End If
 
             Dim total_bytes As Integer = CInt(transfer_size)
-            Dim y As Integer = total_bytes \ 65536
-            Dim x As Integer = total_bytes - (y * 65536)
+            Dim y As Integer = total_bytes \ max_transfer_size
+            Dim x As Integer = total_bytes - (y * max_transfer_size)
 
             For rep = 0 To y - 1
 
-                Buffer.BlockCopy(d, offset, data, 0, 65536)
-                stream.Write(data, 0, 65536)
-                total_xfer = 65536
+                Buffer.BlockCopy(d, offset, data, 0, max_transfer_size)
+                stream.Write(data, 0, max_transfer_size)
+                total_xfer = max_transfer_size
                 offset = offset + total_xfer
 
             Next
