@@ -143,7 +143,6 @@ Public Class Sock_PMP
         Dim address As UInt64 = addr
         Dim cystime_start As DateTime
         Dim passato As TimeSpan
-        Dim count As Integer
         If COMM_connesso = False Then
             Return False
         End If
@@ -270,10 +269,6 @@ Public Class Sock_PMP
             COMM_client_esistente = True
 
             If client.Connected = True Then
-                Dim lastread As UInt32
-                Dim m(1) As UInt32
-                Dim st As Byte
-
                 COMM_connesso = True
                 Return True
             Else
@@ -322,11 +317,10 @@ Public Class Sock_PMP
     Public Function COMM_ReadFromFPGA(ByRef d() As UInt32, ByVal addr As UInt64, ByVal length As Integer) As Boolean
         Dim len As Integer = length - 1
         Dim address As UInt64 = addr
-        Dim pkg(200), data(2 * 1024 * 1024), rxdata(2 * 1024 * 1024) As Byte
+        Dim pkg(200), rxdata(2 * 1024 * 1024) As Byte
 
         Dim timestamp As DateTime
         Dim passato As TimeSpan
-        Dim count As Integer
 
         If COMM_connesso = False Then
             Return False
@@ -346,20 +340,16 @@ Public Class Sock_PMP
         pkg(10) = Int(len / 256)
         len = len - pkg(10) * 256
         pkg(11) = len
-        Dim j As Integer = 0
 
 
         '------------------------------------------------------------------
 
-        Dim total_bytes, bytestoread As UInt32
+        Dim total_bytes As UInt32
         Dim c As Integer = 0
         Dim volte As Integer
         Dim pos As Integer = 0
-        Dim bytestoxfer As UInt32
-        Dim siamoquasial2milioni As Boolean = False
         Dim transfer_size As Double
         Dim bytes_sent As Integer
-        Dim total_xfer As Integer
         Dim bytes_received As UInt32
         Dim pos_received, leggihowtanti As UInt32
         Dim traf As Integer
@@ -371,8 +361,6 @@ Public Class Sock_PMP
         volte = 0
         volte = volte + 1
         pos = 0
-
-        Dim offset As Integer
 
         stream.ReadTimeout = TCP_read_timeout
         stream.Write(pkg, 0, 12)
@@ -531,14 +519,12 @@ Public Class Sock_PMP
         If STATUS_socket IsNot Nothing Then STATUS_socket.Close()
         STATUS_socket = New Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
         Dim ip_addr As System.Net.IPAddress
-        Dim ris As Boolean
 
         ip_addr = IPAddress.Parse(ipadd)
         temp_ip = "" : temp_version = ""
         STATUS_endpoint = New System.Net.IPEndPoint(ip_addr, port)
         STATUS_socket.ReceiveTimeout = UDP_standard_timeout
         STATUS_connesso = True
-        Dim bts As UInt16
         Return STATUS_Get_Version(temp_ip, temp_version)
 
 
@@ -712,7 +698,6 @@ Public Class Sock_PMP
         STATUS_socket.ReceiveTimeout = UDP_standard_timeout
     End Sub
     Public Function STATUS_Send_FW_Chunk(ByVal tmp_buf() As Byte, ByVal pos_riga As UInt16, ByVal tx_len As UInt16)
-        Dim temp_ibuf As UInt32
         Dim ret As Integer
         Dim STATUS_FWUP_received_sn As UInt16 = 0
         Dim temp_buf(2000) As Byte
@@ -786,7 +771,6 @@ Public Class Sock_PMP
 
         If STATUS_connesso = True Then
 
-            Dim i, j As UInt16
             temp_buf = STATUS_Create_TX_buf(ERASE_CONFIG, data, 0, ricevuti)
 
             If STATUS_send_frame(temp_buf) = True Then
@@ -816,9 +800,8 @@ Public Class Sock_PMP
         '   DIMENSION OF THE CONFIGURATION TABLE:  4096 BYTES
         '==============================================================================================================
         Dim i, j As UInt16
-        Dim address As UInt32
         Dim temp_buf(30) As Byte
-        Dim data(512), tmp_data(32), tmp_buf(32), data1(4096) As Byte
+        Dim data(512), tmp_data(32), data1(4096) As Byte
         Dim ricevuti, counter As UInt16
         Dim ret As Integer
         Dim tx_len As UInt16
@@ -981,11 +964,11 @@ Public Class Sock_PMP
         Dim received As Integer
         Dim old_command As UInt32
         Dim temp_buf(30) As Byte
-        Dim tx_buf(512), data1(512), rx_buf(512) As Byte
+        Dim tx_buf(512), rx_buf(512) As Byte
         Dim address As UInt32
         Dim tx_len As Byte
         Dim rxbuflen As UInt16
-        Dim i1, j1, j2, address1, numero_valori As UInt32
+        Dim j1, j2 As UInt32
         j1 = 1024 * 4
         ReDim tmp_data(j1)
         If STATUS_connesso = True Then
@@ -1067,7 +1050,7 @@ Public Class Sock_PMP
     Private Function STATUS_Create_TX_buf(ByVal command As Byte, ByVal payload() As Byte, ByVal paylen As Byte, ByRef len As UInt16) As Byte()
         Dim temp_bufffer(1000), tx_bufffer(1000) As Byte
         Dim i, crcL, crcH As Byte
-        Dim crc, cc As UInt16
+        Dim crc As UInt16
         len = 0
         temp_bufffer(0) = 1  'header
         len = 1
@@ -1151,7 +1134,6 @@ Public Class Sock_PMP
 
     Private Function STATUS_Parse_RX_buf(ByVal data() As Byte, ByVal len_input As UInt16, ByRef command As Byte, ByRef payload() As Byte, ByRef paylen As UInt16) As Boolean
         Dim temp_buffer(1000) As Byte
-        Dim end_of_header As Boolean
         Dim crc_low_rec, crc_high_rec As Byte
         Dim i As UInt16
         Dim crc_high, crc_low, crc As UInt16
@@ -1208,7 +1190,7 @@ explicit_end:
     End Function
 
     Public Function Scan_NI_products() As NI_devices
-        Dim temp As New NI_devices, j As UInt16
+        Dim temp As New NI_devices
         Dim nicCollection As NetworkInterface()
         Dim DESIRED_IP_FOUND As Boolean
         nicCollection = NetworkInterface.GetAllNetworkInterfaces()
@@ -1231,7 +1213,7 @@ explicit_end:
                                     Dim HeyYou_me As New Net.IPEndPoint(addrInfo.Address, 30303)
                                     Dim socket = New Sockets.UdpClient(HeyYou_me)
                                     Dim tmp_buf() As Byte
-                                    Dim i1, my_sn, l1 As UInt16
+                                    Dim i1 As UInt16
 
                                     socket.EnableBroadcast = True
                                     socket.MulticastLoopback = True
@@ -1284,13 +1266,12 @@ explicit_end:
     End Function
     Public Function Reset_NI_product(ByVal serial_number() As Byte)
         Dim HeyYou As New Net.IPEndPoint(IPAddress.Broadcast, 30303)
-        Dim tmp_buf() As Byte
-        Dim i, my_sn, l1 As UInt16
+        Dim i As UInt16
 
         Dim HeyYou_me As New Net.IPEndPoint(Net.IPAddress.Any, 30303)
         Dim socket = New Sockets.UdpClient(HeyYou_me)
 
-        Dim data(), temp_data() As Byte
+        Dim data() As Byte
         socket.EnableBroadcast = True
         socket.MulticastLoopback = True
 
@@ -1334,14 +1315,12 @@ explicit_end:
     End Function
 
     Public Function STATUS_Change_User_IP(ByVal ip1 As UInt32, ByVal ip2 As UInt32, ByVal ip3 As UInt32, ByVal ip4 As UInt32, ByVal nm1 As UInt32, ByVal nm2 As UInt32, ByVal nm3 As UInt32, ByVal nm4 As UInt32, ByVal gw1 As UInt32, ByVal gw2 As UInt32, ByVal gw3 As UInt32, ByVal gw4 As UInt32, ByVal dns1 As UInt32, ByVal dns2 As UInt32, ByVal dns3 As UInt32, ByVal dns4 As UInt32)
-        Dim j As UInt16
         Dim temp_buf(30) As Byte
-        Dim data(32), tmp_data(32), tmp_buf(32), data1(512) As Byte
+        Dim tmp_data(32), data1(512) As Byte
         Dim ricevuti As Byte
-        Dim counter As UInt16
         Dim ret As Integer
         Dim tx_len As UInt16
-        Dim old_command, address As Byte
+        Dim old_command As Byte
 
         If STATUS_connesso = True Then
 
@@ -1391,12 +1370,8 @@ explicit_end:
     End Function
 
     Public Function STATUS_Strobe_FPGA_Power_Supply()
-        Dim i, j, old_command As UInt16
-        Dim address As UInt32
         Dim temp_buf(30) As Byte
-        Dim data(32), tmp_data(32), tmp_buf(32), data1(4096) As Byte
-        Dim ricevuti, counter As UInt16
-        Dim ret As Integer
+        Dim data1(4096) As Byte
         Dim tx_len As UInt16
 
         If STATUS_connesso = True Then
