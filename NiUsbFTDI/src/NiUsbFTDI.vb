@@ -190,7 +190,6 @@ Public Class NiUsbFTDI
                 lenght2 = lenght2 - command(9) * 256
                 command(10) = lenght2
                 i = 0 'forget header
-                Dim T1 As DateTime = DateTime.Now()
                 i = 0 'forget header
                 Dim Wlen As UInt32 = 4 * ((Val(command(8)) << 16) + (Val(command(9)) << 8) + (Val(command(10) + 1)))
                 myFtdiDevice.Write(command, 11, bytesWriten)
@@ -269,7 +268,6 @@ Public Class NiUsbFTDI
         ''' first or second readback is 0.
         ''' </summary>
         Public Function TEstConnection(ByVal sn As String)
-            Dim devCount As Int32 = 0  ' Integer to store the number of ft2232H devices
             Dim ftStatus As FTD2XX_NET.FTDI.FT_STATUS = FTD2XX_NET.FTDI.FT_STATUS.FT_OK
             myFtdiDevice = New FTD2XX_NET.FTDI       ' Setup a new instance of ftdi class
 
