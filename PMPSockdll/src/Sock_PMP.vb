@@ -164,10 +164,8 @@ Public Class Sock_PMP
         pkg(11) = len And &HFF
 
         Dim transfer_size As Double
-        Dim bytes_sent As Integer
         Dim total_xfer As Integer
 
-        bytes_sent = 0
         cystime_start = Date.Now
         Dim offset As Integer
 
@@ -344,27 +342,17 @@ Public Class Sock_PMP
 
         '------------------------------------------------------------------
 
-        Dim total_bytes As UInt32
         Dim c As Integer = 0
-        Dim volte As Integer
-        Dim pos As Integer = 0
         Dim transfer_size As Double
-        Dim bytes_sent As Integer
         Dim bytes_received As UInt32
         Dim pos_received, leggihowtanti As UInt32
         Dim traf As Integer
 
-        total_bytes = 0
         c = 0
         timestamp = Date.Now
 
-        volte = 0
-        volte = volte + 1
-        pos = 0
-
         stream.ReadTimeout = TCP_read_timeout
         stream.Write(pkg, 0, 12)
-        bytes_sent = 12
         transfer_size = 4 * ((Val(pkg(9)) << 16) + (Val(pkg(10)) << 8) + Val(pkg(11) + 1))
 
         If transfer_size > 2 * 1024 * 1024 Then
@@ -686,8 +674,6 @@ Public Class Sock_PMP
         End While
 
         End Using
-        Dim address As UInt32
-        address = 0
         STATUS_socket.ReceiveTimeout = UDP_standard_timeout
         Return True
     End Function
@@ -961,7 +947,6 @@ Public Class Sock_PMP
         Dim tmp_data() As UInt32
         Dim ret As Integer
         Dim i As UInt32
-        Dim received As Integer
         Dim old_command As UInt32
         Dim temp_buf(30) As Byte
         Dim tx_buf(512), rx_buf(512) As Byte
@@ -976,7 +961,6 @@ Public Class Sock_PMP
             STATUS_socket.ReceiveTimeout = UDP_standard_timeout * 5
             temp_buf = STATUS_Create_TX_buf(READ_CONFIG, tx_buf, 0, tx_len)
             If STATUS_send_frame(temp_buf) = True Then
-                received = 0
                 For i = 0 To 31
 
 
@@ -992,10 +976,7 @@ Public Class Sock_PMP
                             End If
                         End If
                     End If
-                    received = received + 1
                 Next
-
-                received = received
 
                 Board_IP_Address = (tmp_data(0) << 24) + (tmp_data(1) << 16) + (tmp_data(2) << 8) + tmp_data(3)
                 Board_NetMask = (tmp_data(4) * &H1000000) + (tmp_data(5) * &H10000) + (tmp_data(6) * &H100) + tmp_data(7)
