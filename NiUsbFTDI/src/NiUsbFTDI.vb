@@ -102,7 +102,6 @@ Public Class NiUsbFTDI
                 command(10) = lenght2
                 i = 0 'forget header
                 Dim T1 As DateTime = DateTime.Now()
-                i = 0
                 ' Payload size in bytes, four per word. One word gives 4. 16384 words give 65536,
                 ' which still takes the single-write branch.
                 Dim Wlen As UInt32 = 4 * ((Val(command(8)) << 16) + (Val(command(9)) << 8) + (Val(command(10) + 1)))
@@ -189,7 +188,6 @@ Public Class NiUsbFTDI
                 command(9) = Math.Floor(lenght2 / &H100)
                 lenght2 = lenght2 - command(9) * 256
                 command(10) = lenght2
-                i = 0 'forget header
                 i = 0 'forget header
                 Dim Wlen As UInt32 = 4 * ((Val(command(8)) << 16) + (Val(command(9)) << 8) + (Val(command(10) + 1)))
                 myFtdiDevice.Write(command, 11, bytesWriten)
@@ -347,11 +345,7 @@ Public Class NiUsbFTDI
                 ' into d as part of this reply.
                 myFtdiDevice.Purge(FTD2XX_NET.FTDI.FT_PURGE.FT_PURGE_RX)
                 myFtdiDevice.Purge(FTD2XX_NET.FTDI.FT_PURGE.FT_PURGE_TX)
-                Dim xx As Int32
                 Dim T1 As DateTime = DateTime.Now()
-                xx = 0
-                xx = xx + 1
-                ex = 0
                 myFtdiDevice.Write(command, 11, i)
                 wlength = 4 * ((Val(command(8)) << 16) + (Val(command(9)) << 8) + Val(command(10) + 1))
                 If wlength > &H10000 Then
