@@ -731,12 +731,12 @@ Public Class Sock_PMP
 
     End Function
     Public Function STATUS_Reboot_Board() As Boolean
-        Dim old_command As Byte
+        Dim tx_len As Byte
         Dim temp_buf(30) As Byte
         Dim tmp_buf() As Byte
 
         If STATUS_connesso = True Then
-            temp_buf = STATUS_Create_TX_buf(REBOOT_BOARD, tmp_buf, 0, old_command)
+            temp_buf = STATUS_Create_TX_buf(REBOOT_BOARD, tmp_buf, 0, tx_len)
             If STATUS_send_frame(temp_buf) = True Then
                 Return True
             Else
@@ -1278,12 +1278,12 @@ explicit_end:
 
 
     Public Function STATUS_Start_App() As Boolean
-        Dim old_command As Byte
+        Dim tx_len As Byte
         Dim temp_buf(30) As Byte
         Dim tmp_buf() As Byte
 
         If STATUS_connesso = True Then
-            temp_buf = STATUS_Create_TX_buf(RUN_APPLICATION, tmp_buf, 0, old_command)
+            temp_buf = STATUS_Create_TX_buf(RUN_APPLICATION, tmp_buf, 0, tx_len)
             If STATUS_send_frame(temp_buf) = True Then
                 Return True
             Else
