@@ -1060,7 +1060,7 @@ Public Class Sock_PMP
 
         tx_bufffer(0) = command
         If paylen > 0 Then
-            Buffer.BlockCopy(payload, 0, tx_bufffer, 1, CUInt(paylen))
+            Buffer.BlockCopy(payload, 0, tx_bufffer, 1, paylen)
         End If
 
         crc = calc_crc(tx_bufffer, paylen + 1)
