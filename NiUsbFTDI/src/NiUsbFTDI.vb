@@ -48,9 +48,9 @@ Public Class NiUsbFTDI
         Public Function ReadReg(ByVal addr As UInt64)
             If INIBITCOM Then Return 0
             If SimulationMode Then Exit Function
-            Dim SendRegister(1) As UInt32
-            ReadFromFPGA(SendRegister, addr, 1)
-            Return SendRegister(0)
+            Dim ReceiveRegister(1) As UInt32
+            ReadFromFPGA(ReceiveRegister, addr, 1)
+            Return ReceiveRegister(0)
         End Function
         Public Sub WriteFReg(ByVal value As Single, ByVal addr As UInt64)
             If INIBITCOM Then Exit Sub
